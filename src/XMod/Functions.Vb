@@ -371,7 +371,7 @@ Namespace XMod
           m.Groups.Item("year").Value & " " & _
           m.Groups.Item("time").Value
 
-        Dim UsCultureInfo As New Globalization.CultureInfo("en-US", False)
+        Dim UsCultureInfo As New System.Globalization.CultureInfo("en-US", False)
         Return DateTime.Parse(uscorrect, UsCultureInfo)
 
       Else
@@ -395,7 +395,7 @@ Namespace XMod
           m.Groups.Item("year").Value & " " & _
           m.Groups.Item("time").Value & ":00"
 
-        Dim UsCultureInfo As New Globalization.CultureInfo("en-US", False)
+        Dim UsCultureInfo As New System.Globalization.CultureInfo("en-US", False)
         Return DateTime.Parse(uscorrect, UsCultureInfo)
 
       Else
@@ -407,9 +407,9 @@ Namespace XMod
     End Function
 
     Public Function IsDate_Localized(ByVal TestDate As String, _
-        Optional ByVal Culture As Globalization.CultureInfo = Nothing) As Boolean
-      Dim c As Globalization.CultureInfo
-      If Culture Is Nothing Then c = Globalization.CultureInfo.CurrentCulture Else c = Culture
+        Optional ByVal Culture As System.Globalization.CultureInfo = Nothing) As Boolean
+      Dim c As System.Globalization.CultureInfo
+      If Culture Is Nothing Then c = System.Globalization.CultureInfo.CurrentCulture Else c = Culture
 
       ' Takes a string as input and determines if the string is a valid date based on the current culture or CultureInfo that is supplied
       Try
@@ -422,9 +422,9 @@ Namespace XMod
     End Function
 
     Public Function CDate_Localized(ByVal TestDate As String, _
-        Optional ByVal Culture As Globalization.CultureInfo = Nothing) As DateTime
-      Dim c As Globalization.CultureInfo
-      If Culture Is Nothing Then c = Globalization.CultureInfo.CurrentCulture Else c = Culture
+        Optional ByVal Culture As System.Globalization.CultureInfo = Nothing) As DateTime
+      Dim c As System.Globalization.CultureInfo
+      If Culture Is Nothing Then c = System.Globalization.CultureInfo.CurrentCulture Else c = Culture
 
       ' Gets a date from the input string based on the current or supplied Culture
       Return DateTime.Parse(TestDate, c)
