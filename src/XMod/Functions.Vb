@@ -175,6 +175,7 @@ Namespace XMod
       If MaxLength < 1 Then MaxLength = 1
 
       Dim tempstring As String = InputStr.Substring(0, MaxLength - 1)
+      If Not bToNearestWord Then Return tempstring + EllipsesChar
 
       Dim lastspace As Integer = tempstring.LastIndexOf(" ")
 

@@ -416,7 +416,7 @@ Namespace XMod
         Private Function ReadAttributeBoolean(ByVal ElementNode As XmlNode, ByVal AttrName As String, ByVal DefaultVal As Boolean) As Boolean
             If ElementNode Is Nothing Then Return DefaultVal
             'Read Attribute value and convert into boolean
-            Dim attrNode As XmlNode = ElementNode.Attributes.Item(AttrName)
+            Dim attrNode As XmlNode = ElementNode.Attributes(AttrName)
             If attrNode Is Nothing Then
                 Return DefaultVal
             Else

@@ -227,7 +227,7 @@ Namespace XMod
                 .WriteAttributeString("expirydate", _ExpiryDate.ToString("yyyy-MM-ddTHH:mm:ss"))
                 .WriteAttributeString("adduser", _AddUser)
                 .WriteAttributeString("updateuser", _UpdateUser)
-                .WriteAttributeString("approved", _Approved)
+                .WriteAttributeString("approved", IIf(_Approved, "1", "0"))
                 If Not _InstanceData Is Nothing AndAlso _InstanceData.IndexOf("<") >= 0 Then
                     .WriteRaw(_InstanceData.Substring(_InstanceData.IndexOf("<")))
                 End If
@@ -273,7 +273,7 @@ Namespace XMod
                 'Node does not exist, just use the default value provided
                 Return DefaultValue
             Else
-                Dim xa_AttributeNode As XmlNode = NodeToRead.Attributes.Item(AttrName)
+                Dim xa_AttributeNode As XmlNode = NodeToRead.Attributes(AttrName)
                 If xa_AttributeNode Is Nothing Then
                     Return DefaultValue
                 Else
@@ -289,7 +289,7 @@ Namespace XMod
                 'Node does not exist, just use the default value provided
                 Return DefaultValue
             Else
-                Dim xa_AttributeNode As XmlNode = NodeToRead.Attributes.Item(AttrName)
+                Dim xa_AttributeNode As XmlNode = NodeToRead.Attributes(AttrName)
                 If xa_AttributeNode Is Nothing Then
                     Return DefaultValue
                 ElseIf IsNumeric(xa_AttributeNode.Value) = False Then
@@ -307,7 +307,7 @@ Namespace XMod
                 'Node does not exist, just use the default value provided
                 Return DefaultValue
             Else
-                Dim xa_AttributeNode As XmlNode = NodeToRead.Attributes.Item(AttrName)
+                Dim xa_AttributeNode As XmlNode = NodeToRead.Attributes(AttrName)
                 If xa_AttributeNode Is Nothing Then
                     Return DefaultValue
                 ElseIf IsDate(xa_AttributeNode.Value) = False Then
