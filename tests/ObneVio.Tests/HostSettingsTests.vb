@@ -69,7 +69,7 @@ Public Class HostSettingsTests
             Assert.Equal("", restored.ValidExtensions)
 
             Dim unsaved As New HostSettings
-            Assert.ThrowsAny(Of Exception)(Sub() unsaved.AddToCache("obnevio-none", HttpRuntime.Cache))
+            Assert.Throws(Of Exception)(Sub() unsaved.AddToCache("obnevio-none", HttpRuntime.Cache))
             Assert.Null(HttpRuntime.Cache("obnevio-none"))
         Finally
             IO.File.Delete(file)
