@@ -9,7 +9,7 @@ Public Class HostSettingsTests
         Return Path.Combine(Path.GetTempPath(), "obnevio-" & Guid.NewGuid().ToString("N") & ".xml")
     End Function
 
-    ' Every switch set against its reset value where the neighbours differ, so a swap shows.
+    ' Neighbouring switches differ, and most differ from their reset value, so a swap or a default shows.
     Private Shared Function SavedSettings(ByVal file As String) As HostSettings
         Dim settings As New HostSettings With {
             .AllowPluginUpload = True, .AllowFormUpload = False, .AllowTemplateUpload = True,
