@@ -83,7 +83,7 @@ Namespace Components
             For Each param As String In decryptedQueryString.Split("&"c)
                 Dim name_value As String() = param.Split("="c)
                 If name_value.Length = 2 Then
-                    Me.Add(name_value(0), name_value(1))
+                    Me.Add(Uri.UnescapeDataString(name_value(0)), Uri.UnescapeDataString(name_value(1)))
                 End If
             Next
 
@@ -97,9 +97,10 @@ Namespace Components
             Dim queryStringBuild As New StringBuilder
             Dim key As String
             For Each key In Me.AllKeys
-                queryStringBuild.Append(key)
+                If key = TimeStampKey Then Continue For
+                queryStringBuild.Append(Uri.EscapeDataString(key))
                 queryStringBuild.Append("=")
-                queryStringBuild.Append(Me(key))
+                queryStringBuild.Append(Uri.EscapeDataString(Me(key)))
                 queryStringBuild.Append("&")
             Next
             queryStringBuild.Append(TimeStampKey)

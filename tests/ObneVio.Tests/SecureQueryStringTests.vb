@@ -25,6 +25,11 @@ Public Class SecureQueryStringTests
         Assert.Equal(expires, read.ExpireTime)
         Assert.Equal(2, read.Count - 1)
 
+        read("mode") = "a=b&c Zoë"
+        Dim again As SecureQueryString = FromLink(read)
+        Assert.Equal({"12", "a=b&c Zoë"}, {again("formid"), again("mode")})
+        Assert.Equal(expires, again.ExpireTime)
+
         query.ExpireTime = Date.Now.AddMinutes(-1)
         Assert.Throws(Of ExpiredQueryStringException)(Function() FromLink(query))
         Assert.Throws(Of InvalidQueryStringException)(Function() New SecureQueryString("not base64!"))
