@@ -191,6 +191,7 @@ Namespace XMod
             ' rootNode. Both have a "plugins" child, so the base node decides whether upload
             ' permission or plugin enabling is set.
             Dim uploadNode As XmlNode = rootNode.SelectSingleNode("upload")
+            If uploadNode Is Nothing Then uploadNode = settingsDoc.CreateElement("upload")
             'Upload Settings
             valueNode = uploadNode.SelectSingleNode("plugins")
             If Not valueNode Is Nothing Then

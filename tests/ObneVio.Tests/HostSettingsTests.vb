@@ -50,6 +50,9 @@ Public Class HostSettingsTests
                 "<adminaccess><manageforms enabled=""1"" /><managecategories enabled=""False"" /></adminaccess></host>")
             Dim odd As New HostSettings(file)
             Assert.Equal({True, False, False, False, False, False, True, True, False}, Switches(odd))
+
+            IO.File.WriteAllText(file, "<host><plugins enabled=""true"" /></host>")
+            Assert.Equal({False, False, False, True, False, False, True, True, True}, Switches(New HostSettings(file)))
         Finally
             IO.File.Delete(file)
         End Try
