@@ -233,10 +233,10 @@ Namespace XMod
         Dim m_f As InstanceData.InstanceField
         Dim m_i As InstanceData.ListItem
 
-        ' Every child node is read, including comments and text, which become single-value fields
-        ' with names such as "#text". When names repeat, the first field is kept and later ones
-        ' are skipped.
+        ' Only element children are read; comments and text are skipped. When names repeat, the
+        ' first field is kept and later ones are skipped.
         For Each xnField In xn.ChildNodes
+          If xnField.NodeType <> XmlNodeType.Element Then Continue For
 
           ' Init field
           m_f = New InstanceData.InstanceField
@@ -340,7 +340,7 @@ Namespace XMod
     Public Class InstanceFieldListItemCollection
       Inherits ArrayList
       Public Function Add(ByVal NewItem As ListItem) As Integer
-        MyBase.Add(NewItem)
+        Return MyBase.Add(NewItem)
       End Function
       Public Function Item(ByVal index As Integer) As ListItem
         Return CType(MyBase.Item(index), ListItem)

@@ -43,6 +43,10 @@ Public Class InstanceDataTests
         Assert.True(copy.Approved)
 
         Assert.Empty(New InstanceData("<instance><title></instance>").InstanceFields)
+
+        Dim mixed As New InstanceData("<instance><!-- note -->text<title>T</title></instance>")
+        Assert.Equal({"title"}, mixed.InstanceFields.Keys.Cast(Of String)())
+        Assert.Equal("<instance><title>T</title></instance>", mixed.Copy().InstanceDataXml)
     End Sub
 
 End Class
