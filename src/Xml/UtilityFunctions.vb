@@ -42,16 +42,16 @@ Namespace Xml
             Dim encoding As New UTF8Encoding()
             Dim indentedXML As String = encoding.GetChars(tmpBytes)
             ' The UTF8 StreamWriter writes a byte order mark, which GetChars keeps as a leading
-            ' character; cutting to the first "<" removes it.
-            indentedXML = indentedXML.Substring(indentedXML.IndexOf("<"))
+            ' character; trimming removes it.
+            indentedXML = indentedXML.TrimStart(ChrW(&HFEFF))
             'Remove the dummy element addition
             indentedXML = indentedXML.Replace(" xmlns:xmod=""http://www.vendor.example/xmod""", "")
             Return indentedXML
         End Function
 
         ''' <summary>
-        ''' The byte order mark decides first. Without one, any of the first 101 bytes (0 to 100)
-        ''' above 127 gives Unknown, and plain 7-bit text gives Utf7.
+        ''' The byte order mark decides first. Without one, any of the first 101 bytes (0 to 100, or
+        ''' all of a shorter buffer) above 127 gives Unknown, and plain 7-bit text gives Utf7.
         ''' </summary>
         Public Function GetTextEncoding(ByVal buffer As Byte()) As TextEncoding
             'This function is used to parse XML extracted from the Manifest file embedded in the package, to get the XML Text encoding 
@@ -59,7 +59,7 @@ Namespace Xml
             If buffer(0) = &HFF And buffer(1) = &HFE Then Return TextEncoding.Utf16LittleEndian
             If buffer(0) = &HFE And buffer(1) = &HFF Then Return TextEncoding.Utf16BigEndian
             If buffer(0) = &HEF And buffer(1) = &HBB And buffer(2) = &HBF Then Return TextEncoding.Utf8
-            For counter As Integer = 0 To 100
+            For counter As Integer = 0 To Math.Min(100, buffer.Length - 1)
                 If buffer(counter) > 127 Then Return TextEncoding.Unknown
             Next
             Return TextEncoding.Utf7

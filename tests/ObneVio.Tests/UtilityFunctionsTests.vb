@@ -17,6 +17,7 @@ Public Class UtilityFunctionsTests
 
         Dim indented As String = GetIdentedXml("<a><b>1</b></a><c>2</c>")
         Assert.Equal("<a>|  <b>1</b>|</a>|<c>2</c>", indented.Replace(vbCrLf, "|").Replace(vbLf, "|"))
+        Assert.Equal("just text", GetIdentedXml("just text"))
 
         Assert.Equal(TextEncoding.Utf16LittleEndian, GetTextEncoding(Buffer(&HFF, &HFE)))
         Assert.Equal(TextEncoding.Utf16BigEndian, GetTextEncoding(Buffer(&HFE, &HFF)))
