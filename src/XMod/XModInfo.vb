@@ -200,6 +200,7 @@ Namespace XMod
                 .Append(" displaydate=""" & _DisplayDate.ToString("yyyy-MM-ddTHH:mm:ss") & """")
                 .Append(" expirydate=""" & _ExpiryDate.ToString("yyyy-MM-ddTHH:mm:ss") & """")
                 .Append(" adduser=""" & _AddUser & """")
+                .Append(" updateuser=""" & _UpdateUser & """")
                 .Append(" approved=""" & IIf(_Approved, "1", "0") & """")
                 .Append(">")
                 If Not _InstanceData Is Nothing AndAlso _InstanceData.IndexOf("<") >= 0 Then

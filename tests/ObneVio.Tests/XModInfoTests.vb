@@ -35,7 +35,7 @@ Public Class XModInfoTests
         Assert.StartsWith("<entry ", tag)
         Dim created As XModInfo = Loaded(tag)
         Assert.Equal(expected, Values(created))
-        Assert.Equal(-1, created.UpdateUser)
+        Assert.Equal(11, created.UpdateUser)
 
         Dim sw As New StringWriter
         Dim xw As XmlWriter = XmlWriter.Create(sw, New XmlWriterSettings With {.OmitXmlDeclaration = True})
