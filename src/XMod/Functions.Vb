@@ -55,8 +55,6 @@ Namespace XMod
     'Selects all items in the supplied list control that the specified user is a member of
     Public Sub SelectUserRolesInList(ByRef lst As ListControl, ByVal UserId As Integer, ByVal PortalId As Integer)
       ' Selects all items in the supplied list control that the specified user is a member of
-      Dim rc As New RoleController
-      Dim uc As New UserController
       Dim xmodUser As UserInfo = UserController.GetUser(PortalId, UserId, False)
       Dim item As ListItem
 
