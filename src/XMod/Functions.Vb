@@ -111,7 +111,7 @@ Namespace XMod
       Dim rc As New RoleController
       Dim role As RoleInfo
       Dim roles As String() = RolesList.Split(CChar(RoleListDelimiter))
-      Dim totalRoles As Integer
+      Dim x As Integer
 
       ' Check length of roles
       If roles Is Nothing OrElse roles.Length = 0 Then
@@ -120,9 +120,9 @@ Namespace XMod
 
       ' Get role names
       Dim sbRoleNames As New StringBuilder
-      For totalRoles = 0 To roles.Length - 1
-        If IsNumeric(roles(totalRoles)) Then
-          role = rc.GetRole(CInt(roles(totalRoles)), PortalId)
+      For x = 0 To roles.Length - 1
+        If IsNumeric(roles(x)) Then
+          role = rc.GetRole(CInt(roles(x)), PortalId)
           If Not role Is Nothing Then
             If sbRoleNames.Length > 0 Then
               sbRoleNames.Append(";")
