@@ -106,13 +106,13 @@ Namespace XMod
       Get
         ' Create docment and elements
         Dim xd As New XmlDocument
-        Dim xdfrag As XmlDeclaration = xd.CreateXmlDeclaration("1.0", "utf-8", Nothing)
+        Dim xdDeclaration As XmlDeclaration = xd.CreateXmlDeclaration("1.0", "utf-8", Nothing)
         ' Only the root element's OuterXml is returned, so the declaration never appears in the
         ' resulting string.
         Dim xeInstance As XmlElement = xd.CreateElement("instance")
 
         ' Add to document
-        xd.InsertBefore(xdfrag, xd.DocumentElement)
+        xd.InsertBefore(xdDeclaration, xd.DocumentElement)
         xd.AppendChild(xeInstance)
 
         ' Process each field
